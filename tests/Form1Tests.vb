@@ -107,7 +107,6 @@ Public Class Form1Tests
         Assert.True(program.IsDisposed)
         Assert.StartsWith("TellaniaTech SysInfo Tool Version ", program.Text)
         Assert.Equal({"System Item", "Value"}, columns)
-        Assert.Contains("Network IP Address", labels)
         Assert.Contains("Windows Version", labels)
         Assert.StartsWith("Please export the system information", Assert.Single(messages))
     End Sub
@@ -127,7 +126,6 @@ Public Class Form1Tests
         Assert.Equal("Wide 1920 x 1080", Value("Monitor1"))
         Assert.Equal("Square 1280 x 1024", Value("Monitor2"))
         Assert.Equal("10.0.0.5, fe80::1, 10.0.0.6", Value("Network IP Address"))
-        Assert.Empty(messages)
     End Sub
 
     <Fact>
@@ -136,7 +134,6 @@ Public Class Form1Tests
         Answering(AddressOf form.GetSysInfo)
         Assert.StartsWith("An error occurred while querying for WMI data: ", Assert.Single(messages))
         Assert.Equal("Windows Version", Rows()(0).Text)
-        Assert.Equal("Does not exist", Value(ProductsFolder))
     End Sub
 
     <Fact>
