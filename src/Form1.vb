@@ -369,7 +369,8 @@ Public Class Form1
                 Dim item As ListViewItem
 
                 For Each item In ListView1.Items
-                    ' Error rows have no SubItems(1); errors on such rows do not stop the loop.
+                    ' Error rows have no SubItems(1): such a row is written with its label alone, and
+                    ' the error does not stop the loop.
                     On Error Resume Next
                     Dim size, Limit As Integer
                     ' Limit is the column where values start; "Processor" (9 characters) gets 71
@@ -377,6 +378,7 @@ Public Class Form1
                     Limit = 80
                     size = Len(item.SubItems(0).Text)
                     If size > Limit Then size = Limit
+                    strText = item.SubItems(0).Text
                     strText = item.SubItems(0).Text & Space(Limit - size) & item.SubItems(1).Text
                     writer.WriteLine(strText)
                 Next

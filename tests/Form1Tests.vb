@@ -213,6 +213,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub ReportFileHoldsEachRowPaddedToColumn80()
+        Registry.CurrentUser.CreateSubKey(P3Dv4Key).SetValue("AppPath", "C:\Missing\")
         Answering(AddressOf form.Show)
         Dim report As String = Path.Combine(folder, "report.txt")
         Answering(AddressOf CType(form.Controls("Button2"), Button).PerformClick, report)
@@ -220,7 +221,9 @@ Public Class Form1Tests
         Assert.Equal(Rows().Count + 2, lines.Length)
         Assert.Equal("System Item".PadRight(80) & "Value", lines(0))
         For i As Integer = 0 To Rows().Count - 1
-            Assert.Equal(Rows()(i).Text.PadRight(80) & Rows()(i).SubItems(1).Text, lines(i + 2))
+            ' An error row has no value, and its label stands alone.
+            Dim row As ListViewItem = Rows()(i)
+            Assert.Equal(If(row.SubItems.Count > 1, row.Text.PadRight(80) & row.SubItems(1).Text, row.Text), lines(i + 2))
         Next
         Assert.Equal("File Written Successfully to: " & report, messages.Last())
     End Sub
