@@ -26,12 +26,12 @@ Public Class ManagementObjectSearcher
                     found.Add(current)
                 End If
             ElseIf current IsNot Nothing AndAlso line.Contains("=") Then
-                Dim name As String = line.Substring(0, line.IndexOf("=")).Trim()
-                Dim value As String = line.Substring(line.IndexOf("=") + 1).Trim()
+                Dim pair As String() = line.Split({"="c}, 2)
+                Dim value As String = pair(1).Trim()
                 If value.StartsWith("{") AndAlso value.EndsWith("}") Then
-                    current.Properties(name) = Array.ConvertAll(value.Substring(1, value.Length - 2).Split(","c), Function(s) s.Trim())
+                    current.Properties(pair(0).Trim()) = Array.ConvertAll(value.Substring(1, value.Length - 2).Split(","c), Function(s) s.Trim())
                 Else
-                    current.Properties(name) = value
+                    current.Properties(pair(0).Trim()) = value
                 End If
             End If
         Next
