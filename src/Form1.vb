@@ -23,7 +23,7 @@ Public Class Form1
 
     Public Sub GetSysInfo()
         Dim itmX As ListViewItem
-        Dim intTotalSystemMemory As Integer
+        Dim intTotalSystemMemory As Double
         Dim strx As String
         Dim objWMIService1 As ManagementObjectSearcher
         ' A WMI failure skips every remaining query in this block, but rows already added stay in
@@ -49,8 +49,8 @@ Public Class Form1
             'Get the total size of all physical memory installed
             objWMIService1 = New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_PhysicalMemory")
             For Each objItem In objWMIService1.Get()
-                ' "/" gives a Double, and each sum is converted back to Integer, so the total
-                ' stays in whole GB; two 4294967296-byte modules give 4 + 4 = 8 GB.
+                ' Capacity is in bytes and "/" gives a Double, so the total keeps parts of a GB;
+                ' two 536870912-byte modules give 0.5 + 0.5 = 1 GB.
                 intTotalSystemMemory = intTotalSystemMemory + objItem("Capacity") / 1024 / 1024 / 1024
             Next
 
