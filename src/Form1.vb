@@ -128,7 +128,7 @@ Public Class Form1
 
         'FSX path reading
         Try
-            Dim rkFSX As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft Games\Flight Simulator\10.0", False)
+            Using rkFSX As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft Games\Flight Simulator\10.0", False)
             Dim intExistFSX As Integer = 0
             Dim strFSXPath As String
             Dim fvi As FileVersionInfo
@@ -159,6 +159,7 @@ Public Class Form1
             Else
                 itmX.SubItems.Add("Not installed")
             End If
+            End Using
 
         Catch
             Me.ListView1.Items.Add("Error reading FSX path")
@@ -169,7 +170,7 @@ Public Class Form1
             itmX = Me.ListView1.Items.Add("Prepar3D v3(Installation)")
             ' Both Prepar3D keys are read from CurrentUser, so only the signed-in user's
             ' installation is found, unlike FSX, which is read from LocalMachine.
-            Dim rkP3Dv3 As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Lockheed Martin\Prepar3D v3", False)
+            Using rkP3Dv3 As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Lockheed Martin\Prepar3D v3", False)
             Dim intExistP3Dv3 As Integer = 0
             Dim strP3Dv3Path As String
             Dim strVer As String
@@ -190,13 +191,14 @@ Public Class Form1
             Else
                 itmX.SubItems.Add("Not installed")
             End If
+            End Using
         Catch
             Me.ListView1.Items.Add("Error reading P3D v3 path")
         End Try
 
         Try
             itmX = Me.ListView1.Items.Add("Prepar3D v4(Installation)")
-            Dim rkP3Dv4 As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Lockheed Martin\Prepar3D v4", False)
+            Using rkP3Dv4 As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Lockheed Martin\Prepar3D v4", False)
             Dim intExistP3Dv4 As Integer = 0
             Dim strP3Dv4Path As String
             Dim strVer As String
@@ -216,6 +218,7 @@ Public Class Form1
             Else
                 itmX.SubItems.Add("Not installed")
             End If
+            End Using
         Catch
             Me.ListView1.Items.Add("Error reading P3D v4 path")
         End Try
