@@ -4,7 +4,7 @@ Imports System.IO
 
 Public Class Form1
 
-    Private Sub frmSysInfo_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' Clear also removes columns, so both columns are added again after it.
         ListView1.Clear()
@@ -23,7 +23,7 @@ Public Class Form1
 
     Public Sub GetSysInfo()
         Dim itmX As ListViewItem
-        Dim intTotalSystemMemory As Double
+        Dim dblTotalSystemMemory As Double
         Dim strx As String
         Dim objWMIService1 As ManagementObjectSearcher
         ' A WMI failure skips every remaining query in this block, but rows already added stay in
@@ -51,11 +51,11 @@ Public Class Form1
             For Each objItem In objWMIService1.Get()
                 ' Capacity is in bytes and "/" gives a Double, so the total keeps parts of a GB;
                 ' two 536870912-byte modules give 0.5 + 0.5 = 1 GB.
-                intTotalSystemMemory = intTotalSystemMemory + objItem("Capacity") / 1024 / 1024 / 1024
+                dblTotalSystemMemory = dblTotalSystemMemory + objItem("Capacity") / 1024 / 1024 / 1024
             Next
 
             itmX = Me.ListView1.Items.Add("System Memory")
-            itmX.SubItems.Add(intTotalSystemMemory & " GB")
+            itmX.SubItems.Add(dblTotalSystemMemory & " GB")
 
 
             objWMIService1 = New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_VideoController")
@@ -72,14 +72,14 @@ Public Class Form1
             Next
 
             objWMIService1 = New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_DesktopMonitor")
-            Dim y As Integer = 1
+            Dim intMonitor As Integer = 1
             For Each objItem In objWMIService1.Get()
                 ' Monitors are numbered from 1: "Monitor1", "Monitor2".
-                itmX = Me.ListView1.Items.Add("Monitor" & y.ToString)
+                itmX = Me.ListView1.Items.Add("Monitor" & intMonitor.ToString)
                 strx = objItem("ScreenWidth")
                 Dim stry As String = objItem("ScreenHeight")
                 itmX.SubItems.Add(objItem("Name") + " " + strx + " x " + stry)
-                y = y + 1
+                intMonitor = intMonitor + 1
             Next
 
             objWMIService1 = New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_SoundDevice")
@@ -95,8 +95,8 @@ Public Class Form1
                 ' Adapters without an address return Nothing here and are skipped.
                 If Not objItem("IPAddress") Is Nothing Then
                     Dim arrIPAddresses As String() = objItem("IPAddress")
-                    For Each arrValue As String In arrIPAddresses
-                        strIPs = strIPs & arrValue & ", "
+                    For Each strIPAddress As String In arrIPAddresses
+                        strIPs = strIPs & strIPAddress & ", "
                     Next
                 End If
             Next
@@ -348,16 +348,16 @@ Public Class Form1
         Me.Close()
     End Sub
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-        Dim SaveFileDialogCug As New SaveFileDialog
-        SaveFileDialogCug.Filter = "txt files (*.txt)|*.txt"
-        SaveFileDialogCug.FilterIndex = 1
-        SaveFileDialogCug.RestoreDirectory = True
-        SaveFileDialogCug.FileName = "F1SystemInfo.txt"
-        SaveFileDialogCug.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
-        If SaveFileDialogCug.ShowDialog() = Windows.Forms.DialogResult.OK Then
+        Dim SaveFileDialogReport As New SaveFileDialog
+        SaveFileDialogReport.Filter = "txt files (*.txt)|*.txt"
+        SaveFileDialogReport.FilterIndex = 1
+        SaveFileDialogReport.RestoreDirectory = True
+        SaveFileDialogReport.FileName = "F1SystemInfo.txt"
+        SaveFileDialogReport.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
+        If SaveFileDialogReport.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Dim fileStream As Stream
             ' OpenFile creates the file, replacing an existing one of the same name.
-            fileStream = SaveFileDialogCug.OpenFile()
+            fileStream = SaveFileDialogReport.OpenFile()
             If (Not (fileStream) Is Nothing) Then
 
                 Dim writer As New StreamWriter(fileStream)
@@ -389,7 +389,7 @@ Public Class Form1
                 writer.Close()
                 fileStream.Close()
                 ' FileName holds the full path the user chose.
-                MsgBox("File Written Successfully to: " & SaveFileDialogCug.FileName)
+                MsgBox("File Written Successfully to: " & SaveFileDialogReport.FileName)
             End If
         End If
 
