@@ -115,7 +115,6 @@ Public Class Form1
         'Win version reading
         Try
             itmX = Me.ListView1.Items.Add("Windows Version")
-            Dim osInfo As OperatingSystem = Environment.OSVersion
             itmX.SubItems.Add(My.Computer.Info.OSFullName & "   " & My.Computer.Info.OSVersion)
 
             ' This row is left in itmX on purpose: the FSX block below puts its installation
@@ -129,7 +128,6 @@ Public Class Form1
         'FSX path reading
         Try
             Using rkFSX As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft Games\Flight Simulator\10.0", False)
-            Dim intExistFSX As Integer = 0
             Dim strFSXPath As String
             Dim fvi As FileVersionInfo
             If (Not (rkFSX) Is Nothing) Then
@@ -171,7 +169,6 @@ Public Class Form1
             ' Both Prepar3D keys are read from CurrentUser, so only the signed-in user's
             ' installation is found, unlike FSX, which is read from LocalMachine.
             Using rkP3Dv3 As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Lockheed Martin\Prepar3D v3", False)
-            Dim intExistP3Dv3 As Integer = 0
             Dim strP3Dv3Path As String
             Dim strVer As String
             Dim fvi As FileVersionInfo
@@ -199,7 +196,6 @@ Public Class Form1
         Try
             itmX = Me.ListView1.Items.Add("Prepar3D v4(Installation)")
             Using rkP3Dv4 As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Lockheed Martin\Prepar3D v4", False)
-            Dim intExistP3Dv4 As Integer = 0
             Dim strP3Dv4Path As String
             Dim strVer As String
             Dim fvi As FileVersionInfo
@@ -248,11 +244,11 @@ Public Class Form1
 
                     Dim CheckRegFile As String = subbs.FullName & "\reginfo.cfg"
                     If File.Exists(CheckRegFile) = True Then
-                        Dim Pathtext As String = subbs.Name.ToString & "(Path)"
+                        Dim Pathtext As String = subbs.Name & "(Path)"
                         itmX = Me.ListView1.Items.Add(Pathtext)
                         itmX.SubItems.Add(subbs.FullName)
 
-                        Dim Serial As String = subbs.Name.ToString & "(Serial)"
+                        Dim Serial As String = subbs.Name & "(Serial)"
                         itmX = Me.ListView1.Items.Add(Serial)
 
                         Dim swr As New StreamReader(CheckRegFile)
@@ -269,7 +265,7 @@ Public Class Form1
                             If System.IO.File.Exists(checkexist) = True Then
                                 ' The date is turned into text in the current culture's format.
                                 Dim ModDateEXE As String = System.IO.File.GetLastWriteTime(checkexist)
-                                Dim ModDateEXEText As String = subbs.Name.ToString & "(EXE Modified Date)"
+                                Dim ModDateEXEText As String = subbs.Name & "(EXE Modified Date)"
                                 itmX = Me.ListView1.Items.Add(ModDateEXEText)
                                 itmX.SubItems.Add(ModDateEXE)
                             End If
@@ -279,7 +275,7 @@ Public Class Form1
                             Dim checkexist As String = subbs.FullName & "\G1000Pro.exe"
                             If System.IO.File.Exists(checkexist) = True Then
                                 Dim ModDateEXE As String = System.IO.File.GetLastWriteTime(checkexist)
-                                Dim ModDateEXEText As String = subbs.Name.ToString & "(EXE Modified Date)"
+                                Dim ModDateEXEText As String = subbs.Name & "(EXE Modified Date)"
                                 itmX = Me.ListView1.Items.Add(ModDateEXEText)
                                 itmX.SubItems.Add(ModDateEXE)
                             End If
@@ -290,7 +286,7 @@ Public Class Form1
                             Dim checkexist As String = subbs.FullName & "\VisPro.exe"
                             If System.IO.File.Exists(checkexist) = True Then
                                 Dim ModDateEXE As String = System.IO.File.GetLastWriteTime(checkexist)
-                                Dim ModDateEXEText As String = subbs.Name.ToString & "(EXE Modified Date)"
+                                Dim ModDateEXEText As String = subbs.Name & "(EXE Modified Date)"
                                 itmX = Me.ListView1.Items.Add(ModDateEXEText)
                                 itmX.SubItems.Add(ModDateEXE)
                             End If
@@ -323,7 +319,7 @@ Public Class Form1
         Try
             Dim itmX As ListViewItem
             Dim strSubs As String = ""
-            Dim dirs As [String]() = Directory.GetDirectories(strDir)
+            Dim dirs As String() = Directory.GetDirectories(strDir)
             For Each dir As String In dirs
                 strSubs = strSubs & dir & " "
             Next
@@ -363,7 +359,6 @@ Public Class Form1
                 Dim writer As New StreamWriter(fileStream)
 
                 Dim strText As String
-                strText = ""
                 strText = ""
 
                 writer.WriteLine("System Item                                                                     Value")
